@@ -72,7 +72,9 @@ Public Class LivewireAdvertismentClient
         Dim ep4001 As IPEndPoint
 
         Try
-            ep4001 = New IPEndPoint(LocalIP, 4001) 'end point to connect with
+            ' Bound to Any: on Linux a socket bound to a unicast address gets nothing sent to a
+            ' multicast group. The group is still joined on LocalIP below.
+            ep4001 = New IPEndPoint(IPAddress.Any, 4001) 'end point to connect with
             ' ReuseAddress has to be set before Bind so that port 4001 can be shared with other
             ' sockets on this host.
             mcastSocket.SetSocketOption(SocketOptionLevel.Socket, _

@@ -41,9 +41,9 @@ Public Class http
         RaiseEvent RaiseLogEntry(($"{ip} - Sending request to 'node' endpoint"))
         qxml = runrequest(node)
 
-        ' A failed request returns the text False, which does not parse as XML. So an unreachable
-        ' 'node' endpoint also lands in the TcpLW branch below.
-        If devn <> "lwwd" AndAlso IsValidXml(qxml) Then
+        ' A failed request returns the text False, which is not XML: such a node is tried at
+        ' 'engine', then 'vx', then over TcpLW.
+        If devn <> "lwwd" AndAlso (qxml = "False" OrElse IsValidXml(qxml)) Then
             RaiseEvent RaiseLogEntry(($"{ip} - Device is not lwwd and returned valid XML"))
             If qxml = "False" Then
                 ' === Try 'engine' endpoint ===
@@ -106,7 +106,8 @@ Public Class http
         RaiseEvent RaiseLogEntry(msg)
     End Sub
     Sub FileUpdate_(ByVal str As String, ByVal hwid As String)
-        RaiseEvent FileUpdate(str, hwid)
+        ' TcpLW.FileUpdate is Shared: relay only this node's file, not every other fallback's.
+        If hwid = Me.hwid Then RaiseEvent FileUpdate(str, hwid)
     End Sub
     ''' <summary>
     ''' Works 1-based through GetChar and Mid on a 0-based IndexOf. For 'x DEVN:"abc"', pos is 2 and

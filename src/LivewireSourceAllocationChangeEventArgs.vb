@@ -1,0 +1,4 @@
+Public Class LivewireSourceAllocationChangeEventArgs
+    Inherits EventArgs
+    Public Source As LivewireSource
+End Class
