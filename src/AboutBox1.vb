@@ -1,11 +1,12 @@
 Public NotInheritable Class AboutBox1
 
     Private Sub AboutBox1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        ' The title, version and description are read from the assembly.
-        Me.Text = "About " & My.Application.Info.Title
-        LabelTitle.Text = My.Application.Info.Title
-        LabelVersion.Text = "Version " & My.Application.Info.Version.ToString
-        LabelDescription.Text = My.Application.Info.Description
+        ' The title, version and description are read from the program's assembly.
+        Dim info As New ApplicationServices.AssemblyInfo(GetType(AboutBox1).Assembly)
+        Me.Text = "About " & info.Title
+        LabelTitle.Text = info.Title
+        LabelVersion.Text = "Version " & info.Version.ToString
+        LabelDescription.Text = info.Description
     End Sub
 
     Private Sub OKButton_Click(sender As Object, e As EventArgs) Handles OKButton.Click

@@ -69,7 +69,6 @@ Public Class http
                         ' === Fallback to TcpLW (device doesn't respond to any HTTP endpoints) ===
                         RaiseEvent RaiseLogEntry(($"{ip} - All HTTP requests failed (node/engine/vx). Falling back to TcpLW"))
                         Dim http_client As New TcpLW(ip, directory, devn, dns, hwid)
-                        AddHandler TcpLW.FileUpdate, AddressOf FileUpdate_
                         AddHandler http_client.RaiseLogEntry, AddressOf RaiseEntry
                     End If
                 End If
@@ -86,7 +85,6 @@ Public Class http
                 RaiseEvent RaiseLogEntry(($"{ip} - Invalid XML received. Using TcpLW fallback"))
             End If
             Dim http_client As New TcpLW(ip, directory, devn, dns, hwid)
-            AddHandler TcpLW.FileUpdate, AddressOf FileUpdate_
             AddHandler http_client.RaiseLogEntry, AddressOf RaiseEntry
         End If
         RaiseEvent RaiseLogEntry(($"{ip} - Initialization complete"))
@@ -105,9 +103,12 @@ Public Class http
     Sub RaiseEntry(ByVal msg As String)
         RaiseEvent RaiseLogEntry(msg)
     End Sub
-    Sub FileUpdate_(ByVal str As String, ByVal hwid As String)
-        ' TcpLW.FileUpdate is Shared: relay only this node's file, not every other fallback's.
-        If hwid = Me.hwid Then RaiseEvent FileUpdate(str, hwid)
+    ' TcpLW.FileUpdate is Shared, so one Shared relay hands on each backup file exactly once.
+    Shared Sub New()
+        AddHandler TcpLW.FileUpdate, AddressOf FileUpdate_
+    End Sub
+    Shared Sub FileUpdate_(ByVal str As String, ByVal hwid As String)
+        RaiseEvent FileUpdate(str, hwid)
     End Sub
     ''' <summary>
     ''' Works 1-based through GetChar and Mid on a 0-based IndexOf. For 'x DEVN:"abc"', pos is 2 and
