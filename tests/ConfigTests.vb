@@ -16,6 +16,7 @@ Public Class ConfigTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         RemoveHandler http.FileUpdate, AddressOf OnFile
+        _folder.Delete(True)
     End Sub
 
     Private Sub OnFile(file As String, hwid As String)

@@ -16,6 +16,7 @@ Public Class FormTests
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not _form.IsDisposed Then _form.Close()
         Application.DoEvents()
+        If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
     End Sub
 
     Private ReadOnly Property Log As String()
