@@ -67,7 +67,7 @@ Module StandInNode
         Dim t As New CMsgPacket("INDI")
         t.Values.Add("ADVV", 1)
         t.Values.Add("HWID", CUShort(a(2) * 256 + a(3)))
-        t.Values.Add("INIP", BitConverter.ToInt32(a.Reverse.ToArray, 0))
+        t.Values.Add("INIP", AddressValue(ip))
         t.Values.Add("UDPC", CUShort(4000))
         t.Values.Add("NUMS", CUShort(sources.Count))
         If full Then t.Values.Add("ATRN", Text(name))
@@ -78,8 +78,11 @@ Module StandInNode
         Return Encoding.UTF8.GetBytes(value & vbNullChar)
     End Function
 
-    Private Function ChannelAddress(channel As Integer) As Integer
-        Return BitConverter.ToInt32(Common.ToLivewireAddress(channel).GetAddressBytes.Reverse.ToArray, 0)
+    ''' <summary>
+    ''' An address as the 32-bit field value that Common.GetIp reads back.
+    ''' </summary>
+    Private Function AddressValue(address As IPAddress) As Integer
+        Return BitConverter.ToInt32(Common.BigEndian(address.GetAddressBytes), 0)
     End Function
 
     Private Function ShortAdvertisement() As CMsgPacket
@@ -92,7 +95,7 @@ Module StandInNode
             Dim s As New CMsgPacket("INDI")
             s.Values.Add("PSID", sources(i).Key)
             s.Values.Add("SHAB", CByte(1))
-            s.Values.Add("FSID", ChannelAddress(sources(i).Key))
+            s.Values.Add("FSID", AddressValue(Common.ToLivewireAddress(sources(i).Key)))
             s.Values.Add("FAST", CByte(1))
             s.Values.Add("FASM", CByte(2))
             s.Values.Add("BSID", 0)
