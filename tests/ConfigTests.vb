@@ -82,8 +82,9 @@ Public Class ConfigTests
             Dim first As New http(NodeIp, Ver.Replace("node-a", "lwwd"), "Studio A", _folder.FullName, "2", "user")
             Assert.True(WaitFor(Function() _files.Count = 1))
             Dim second As New http(Node2Ip, Ver.Replace("node-a", "lwwd"), "Studio B", _folder.FullName, "3", "user")
-            Assert.True(WaitFor(Function() _folder.GetFiles("*.xml").Length = 2))
+            Assert.True(WaitFor(Function() _files.Count >= 2))
             Thread.Sleep(500)
+            Assert.Equal(2, _folder.GetFiles("*.xml").Length)
             Assert.Equal({"2", "3"}, _files.Select(Function(f) f.Split(" "c)(0)))
         End Using
     End Sub

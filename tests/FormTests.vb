@@ -107,7 +107,7 @@ Public Class FormTests
         Using lwrp = LwrpPeer(NodeIp, "node-a"), web = HttpPeer(NodeIp, "/cgi-bin/cgi_amcconf")
             Dim scanFolder = Scan()
             Advertise(NodeIp, FullAd(Term(NodeIp, 1, 1, "Studio A"), Source(1, 6031, "Mic 1")))
-            Assert.True(WaitFor(Function() _form.Label3.Text = "1 Device Configs Saved"))
+            Assert.True(WaitFor(Function() _form.Label3.Text = "1 Device Configs Saved" AndAlso _form.DataGridView1.Rows(0).Cells(5).Value IsNot Nothing))
             Dim row = _form.DataGridView1.Rows(0)
             Assert.Equal("VER LWRP:1.4 DEVN:""node-a"" SYSV:""2.1"" NSRC:1 NDST:1", row.Cells(4).Value)
             Dim saved = scanFolder.GetFiles("*.xml").Single

@@ -56,7 +56,8 @@ Public Module Peers
                                             End Try
                                             client.Close()
                                         End While
-                                    Catch ex As SocketException
+                                    Catch ex As Exception
+                                        ' Dispose ends the loop: Mono throws one of several exceptions, by when it stops.
                                     End Try
                                 End Sub) With {.IsBackground = True}
             t.Start()
