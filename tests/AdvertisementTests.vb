@@ -44,6 +44,16 @@ Public Class AdvertisementTests
     End Function
 
     ''' <summary>
+    ''' Studio A (6031 Mic 1) on NodeIp and Studio B (7000 Phone) on Node2Ip, each heard with its source.
+    ''' </summary>
+    Private Sub HearTwoNodes()
+        Advertise(NodeIp, FullAd(Term(NodeIp, 1, 1, "Studio A"), Source(1, 6031, "Mic 1")))
+        Advertise(Node2Ip, FullAd(Term(Node2Ip, 1, 1, "Studio B"), Source(1, 7000, "Phone")))
+        Heard(NodeIp)
+        Heard(Node2Ip)
+    End Sub
+
+    ''' <summary>
     ''' A UDP socket on a node's port 4000 that returns the first message it receives.
     ''' </summary>
     Private Function ReceiveAt(ip As String, send As Action) As CMsgPacket
@@ -70,10 +80,7 @@ Public Class AdvertisementTests
 
     <Fact>
     Public Sub SourcesSourceListAndTerminalsCoverEveryLiveNode()
-        Advertise(NodeIp, FullAd(Term(NodeIp, 1, 1, "Studio A"), Source(1, 6031, "Mic 1")))
-        Advertise(Node2Ip, FullAd(Term(Node2Ip, 1, 1, "Studio B"), Source(1, 7000, "Phone")))
-        Heard(NodeIp)
-        Heard(Node2Ip)
+        HearTwoNodes()
         Assert.Equal(2, _client.Terminals.Count)
         Assert.Equal({"Mic 1", "Phone"}, _client.Sources.Select(Function(s) s.SourceName).OrderBy(Function(n) n))
         Assert.Equal(Environment.NewLine & "6031 - Mic 1@Studio A - Address: 239.192.23.143 - Allocated: None" &
@@ -84,10 +91,7 @@ Public Class AdvertisementTests
     Public Sub AllocationAdvertisementsRaiseSAChangedOnTheFirstAndOnEachChangedBusy()
         Dim changes As New List(Of String)
         AddHandler _client.SAChanged, Sub(s, e) changes.Add($"{e.Source.SourceName} {e.Source.BusyFaderAddress} {e.Source.AllocatedTerminal}")
-        Advertise(NodeIp, FullAd(Term(NodeIp, 1, 1, "Studio A"), Source(1, 6031, "Mic 1")))
-        Advertise(Node2Ip, FullAd(Term(Node2Ip, 1, 1, "Studio B"), Source(1, 7000, "Phone")))
-        Heard(NodeIp)
-        Heard(Node2Ip)
+        HearTwoNodes()
         ' BUSY packs an endpoint as SendSourceAllocated does: address bytes 1, 0, the port, then 3, 2.
         Dim busyBy = Function(ip As String, type As Byte)
                          Dim a = Address(ip)
