@@ -125,8 +125,8 @@ Public Class FormTests
     Public Sub DoubleClickingAnIpCellQueriesTheNodeAgain()
         _form.DataGridView1.Rows.Add(NodeIp, "Studio A", "1", "2")
         Using lwrp = LwrpPeer(NodeIp, "node-a")
-            _form.GetType.GetMethod("DataGridView1_CellContentDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
-                .Invoke(_form, {_form.DataGridView1, New DataGridViewCellEventArgs(0, 0)})
+            GetType(DataGridView).GetMethod("OnCellDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                .Invoke(_form.DataGridView1, {New DataGridViewCellEventArgs(0, 0)})
             Assert.True(WaitFor(Function() Log.Any(Function(l) l.StartsWith(NodeIp & " - TCPVER RX - VER LWRP:1.4"))))
             Assert.Equal({"", "LOGIN user", "VER"}, lwrp.Received)
         End Using
