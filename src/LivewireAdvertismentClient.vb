@@ -81,9 +81,7 @@ Public Class LivewireAdvertismentClient
                                 SocketOptionName.ReuseAddress, True) 'ensures the socket can be used again later
             mcastSocket.Bind(ep4001)
 
-            ' The group joined here is the literal address, which is the same value as
-            ' DefaultMulticastGroup.
-            Dim mcastOption As New MulticastOption(IPAddress.Parse("239.192.255.3"), LocalIP)
+            Dim mcastOption As New MulticastOption(multicastGroup, LocalIP)
             mcastSocket.SetSocketOption(SocketOptionLevel.IP, _
                                 SocketOptionName.AddMembership, mcastOption) 'joins the multicast group
             advdv_version = 1
@@ -215,8 +213,8 @@ Public Class LivewireAdvertismentClient
         While stop_receive = False
 
             Try
-                ' ReceiveFrom blocks, so stop_receive is only checked after a datagram arrives. A
-                ' SocketException is logged and the loop carries on.
+                ' ReceiveFrom blocks until a datagram arrives or Close closes the socket. A
+                ' SocketException is logged and the loop checks stop_receive again.
                 bytesRead = mcastSocket.ReceiveFrom(dataBuffer, EndPoint)
                 remoteEndPoint = CType(EndPoint, IPEndPoint)
                 Process_mcast_message(dataBuffer, bytesRead, remoteEndPoint.Address.ToString)
@@ -322,8 +320,10 @@ Public Class LivewireAdvertismentClient
 
 
                 'if the cache has anything in it and not been updated for 10 secs
-                If terminal.CachedSourceMessages.Count > 0 AndAlso (DateTime.UtcNow - terminal.CachedSourceMessagesChanged) > TimeSpan.FromSeconds(10) Then _
+                If terminal.CachedSourceMessages.Count > 0 AndAlso (DateTime.UtcNow - terminal.CachedSourceMessagesChanged) > TimeSpan.FromSeconds(10) Then
                     terminal.CachedSourceMessages.Clear()
+                    terminal.ProcessCount = 0
+                End If
 
                 For Each pair As KeyValuePair(Of String, Object) In cMsg.Values
                     'find the source messages and see which ones have changed
@@ -334,14 +334,12 @@ Public Class LivewireAdvertismentClient
 
                         Dim primarySourceId = Convert.ToInt32(sourceCMsg.Values("dPSID"))
                         Dim sourceAddress = Common.GetIp(Convert.ToInt32(sourceCMsg.Values("dFSID")))
-                        'so lets count the sources to be processed in this round. 
-                        terminal.ProcessCount += 1
-
-
                         ' The cache is keyed by source address. When the same address comes again,
                         ' the first message is kept.
                         If terminal.CachedSourceMessages.ContainsKey(sourceAddress) Then
                         Else
+                            'so lets count the sources to be processed in this round. 
+                            terminal.ProcessCount += 1
                             terminal.CachedSourceMessages.Add(sourceAddress, sourceCMsg)
 
                             terminal.CachedSourceMessagesChanged = DateTime.UtcNow
@@ -428,14 +426,16 @@ Public Class LivewireAdvertismentClient
 
         ' Terminals that are not yet known are not created from a short advertisement. Instead a
         ' full one is requested at the terminal's dINIP address and wUDPC port.
-        If _Terminals.TryGetValue(hardwareId, terminal) Then
-            terminal.UpdateLastContact()
-        Else
-            'request the ADVD node resends its full advertisement
-            Dim initialIP = Common.GetIp(Convert.ToInt32(terminalMsg.Values("dINIP")))
-            Dim udpc = Convert.ToUInt16(terminalMsg.Values("wUDPC"))
-            RequestFullAdvertisment(New IPEndPoint(initialIP, udpc))
-        End If
+        SyncLock _TerminalsSync
+            If _Terminals.TryGetValue(hardwareId, terminal) Then
+                terminal.UpdateLastContact()
+            Else
+                'request the ADVD node resends its full advertisement
+                Dim initialIP = Common.GetIp(Convert.ToInt32(terminalMsg.Values("dINIP")))
+                Dim udpc = Convert.ToUInt16(terminalMsg.Values("wUDPC"))
+                RequestFullAdvertisment(New IPEndPoint(initialIP, udpc))
+            End If
+        End SyncLock
     End Sub
 
 
@@ -493,10 +493,10 @@ Public Class LivewireAdvertismentClient
     ' Closes the advertising client
     Public Sub Close()
         ' Unbind from all Multicast groups
-        If _MulticastUdp IsNot Nothing Then
-            _MulticastUdp.DropMulticastGroup(_multicastGroup)
-            _MulticastUdp.Close()
-            _MulticastUdp = Nothing
+        ' Closing the socket also ends the listener's blocked ReceiveFrom.
+        If mcastSocket IsNot Nothing Then
+            stop_receive = True
+            mcastSocket.Close()
         End If
 
         ' Close the transmitting socket
@@ -505,8 +505,9 @@ Public Class LivewireAdvertismentClient
             _NodeUdp = Nothing
         End If
 
-        ' Detach the check timer handler
+        ' Detach the check timer handler and stop the timer
         RemoveHandler _Timer_CheckTerminals.Elapsed, AddressOf _Timer_CheckTerminals_Elapsed
+        _Timer_CheckTerminals.Dispose()
     End Sub
 
     ' Do not change this code. Put cleanup code in Dispose(disposing As Boolean) below.
@@ -630,26 +631,28 @@ Public Class LivewireAdvertismentClient
 
     Private Sub SendMsg(ByVal msg As CMsgPacket, ByVal dest As IPEndPoint)
         ' The TID wraps from UInt32.MaxValue back to 1, so it is never 0 after the random start.
-        If _SendMessageTid = UInt32.MaxValue Then
-            _SendMessageTid = 1
-        Else
-            _SendMessageTid += 1
-        End If
+        ' Both receive paths send, so each TID is taken under send_lock.
+        SyncLock send_lock
+            If _SendMessageTid = UInt32.MaxValue Then
+                _SendMessageTid = 1
+            Else
+                _SendMessageTid += 1
+            End If
 
-        Dim data = msg.ToBytes
+            Dim data = msg.ToBytes
 
 
-        Dim packet = New RUDPPacket(3, 0, 2, 7, _SendMessageTid, 0, 0, 0, data)
+            Dim packet = New RUDPPacket(3, 0, 2, 7, _SendMessageTid, 0, 0, 0, data)
 
 
-        Dim bytes = packet.ToBytes()
-        ' Once the client is closed the send is skipped without error, but the TID has already
-        ' been advanced.
-        If _NodeUdp IsNot Nothing Then
-            _NodeUdp.Send(bytes, bytes.Length, dest)
+            Dim bytes = packet.ToBytes()
+            ' Once the client is closed the send is skipped without error, but the TID has already
+            ' been advanced.
+            If _NodeUdp IsNot Nothing Then
+                _NodeUdp.Send(bytes, bytes.Length, dest)
 
-        End If
-
+            End If
+        End SyncLock
     End Sub
 
     Public Sub SendSourceAllocated(ByVal psid As Integer, ByVal nodeAddress As IPAddress, ByVal allocatedAddress As IPEndPoint)

@@ -79,6 +79,7 @@ Public Class TcpAsyncvb
             SendMessage("VER" & vbCrLf)
             RaiseEvent Connected(Me, New EventArgs)
         Catch ex As Exception
+            conn.sock.Close()
             RaiseEvent FailedConnect(Me, New EventArgs)
             RaiseEvent RaiseLogEntry(ip & " - TCPVER OnConnect Error - Failed to Connect")
         End Try
@@ -131,6 +132,7 @@ Public Class TcpAsyncvb
         Try
             clientSocket.EndSend(ar)
         Catch e As Exception
+            RaiseEvent RaiseLogEntry(ip & " - TCPVER OnSend Error - " & e.ToString())
         End Try
     End Sub
 End Class

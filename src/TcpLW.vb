@@ -191,9 +191,9 @@ Public Class TcpLW
                     ' means two backups of the same device and IP in one minute overwrite each
                     ' other.
                     Dim strFileDateFormat As String = "yyyy-M-dd_HH-mm"
-                    Dim writer As XmlWriter = XmlWriter.Create(directory & "\" & filedate.ToString(strFileDateFormat) & " [" & devn & "] " & ip & ".xml", settings)
-                    xml.Save(writer)
-                    writer.Close()
+                    Using writer As XmlWriter = XmlWriter.Create(directory & "\" & filedate.ToString(strFileDateFormat) & " [" & devn & "] " & ip & ".xml", settings)
+                        xml.Save(writer)
+                    End Using
                     ' Only the file name is passed, not the directory. Because the event is
                     ' Shared, handlers receive it from every instance, and hwid tells them which
                     ' device it came from.
@@ -300,6 +300,7 @@ Public Class TcpLW
 
                 RaiseEvent Connected(Me, New EventArgs)
             Else
+                conn.sock.Close()
                 RaiseEvent FailedConnect(Me, New EventArgs)
                 RaiseEvent RaiseLogEntry(ip & " - TCPLW OnConnect Error - Failed to Connect")
             End If
@@ -323,6 +324,7 @@ Public Class TcpLW
             clientSocket.EndSend(ar)
         Catch ob As System.ObjectDisposedException
         Catch e As Exception
+            RaiseEvent RaiseLogEntry(ip & " - TCPLW OnSend Error - " & e.ToString())
         End Try
     End Sub
 

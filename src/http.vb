@@ -183,9 +183,9 @@ Public Class http
             If Not filePath.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase) Then
                 Throw New IOException("Output path is outside the target directory: " & fileName)
             End If
-            Dim out As XmlWriter = XmlTextWriter.Create(filePath, xmlWriterSettings)
-            xmldoc.Save(out)
-            out.Close()
+            Using out As XmlWriter = XmlTextWriter.Create(filePath, xmlWriterSettings)
+                xmldoc.Save(out)
+            End Using
             ' The name is rebuilt from the same dd, so listeners get the written file name without
             ' the directory.
             RaiseEvent FileUpdate(dd.ToString(format) + " [" & devn & "] " & ip & ".xml", hwid)
@@ -206,7 +206,7 @@ Public Class http
                 wr.Method = "GET"
                 ' Milliseconds, so 12 seconds per endpoint.
                 wr.Timeout = 12000
-                wr.Headers.Add("Authorization", "Basic " + Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("user" & ":")))
+                wr.Headers.Add("Authorization", "Basic " + mylogin)
                 ' GetResponse throws WebException on HTTP error statuses as well as network
                 ' failures, so both return False.
                 Dim response As WebResponse = wr.GetResponse

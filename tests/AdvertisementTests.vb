@@ -172,9 +172,10 @@ Public Class AdvertisementTests
     End Sub
 
     <Fact>
-    Public Sub AFullAdvertisementSpreadOverTwoDatagramsCountsOnceAllSectionsArrive()
+    Public Sub AFullAdvertisementSpreadOverTwoDatagramsCountsEachSectionOnceUntilAllArrive()
         Advertise(NodeIp, FullAd(Term(NodeIp, 1, 2, "Studio A"), Source(1, 6031, "Mic 1")))
         Assert.True(WaitFor(Function() Events.Length = 1))
+        Advertise(NodeIp, FullAd(Term(NodeIp, 1, 2, "Studio A"), Source(1, 6031, "Mic 1")))
         Thread.Sleep(300)
         Assert.Empty(_client.Terminals.Values.Single.Sources)
         Advertise(NodeIp, FullAd(Term(NodeIp, 1, 2, "Studio A"), Source(2, 6032, "Mic 2")))

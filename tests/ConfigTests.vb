@@ -54,8 +54,9 @@ Public Class ConfigTests
     Public Sub HttpTriesNodeThenEngineThenVxThenFallsBackToLwrp(served As String, devn As String)
         Using lwrp = LwrpPeer(NodeIp, devn), web = HttpPeer(NodeIp, served)
             Dim nodeVer = Ver.Replace("node-a", devn)
-            Dim client As New http(NodeIp, nodeVer, "Studio A", _folder.FullName, "2", "user")
+            Dim client As New http(NodeIp, nodeVer, "Studio A", _folder.FullName, "2", "admin")
             Dim doc = Saved()
+            Assert.Contains("Authorization: Basic " & Convert.ToBase64String(Encoding.UTF8.GetBytes("admin:")), web.Received)
             Assert.EndsWith($" [{devn}] {NodeIp}.xml", _files.Single)
             Assert.Equal({nodeVer, "Studio A"}, {doc.SelectSingleNode("configuration/VDM/VER").InnerText, doc.SelectSingleNode("configuration/VDM/DNS").InnerText})
             Dim overHttp = served <> "/none" AndAlso devn <> "lwwd"

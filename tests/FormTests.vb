@@ -154,6 +154,7 @@ Public Class FormTests
         _form.CloseToolStripMenuItem.PerformClick()
         Assert.True(_form.IsDisposed)
         Assert.Null(_form.AdvertisementClient._NodeUdp)
+        Assert.True(WaitFor(Function() Not File.ReadAllText("/proc/net/udp").Contains(":0FA1 ")))
         Assert.All(_form.threads, Sub(t) Assert.True(WaitFor(Function() Not t.IsAlive)))
     End Sub
 End Class

@@ -24,7 +24,8 @@ Public Module Peers
 
     ''' <summary>
     ''' A TCP peer on one port of an address: each request line gets the reply from answer, until
-    ''' Dispose. LWRP takes its reply a line; HTTP takes the reply to the request line and ends.
+    ''' Dispose. LWRP takes its reply a line; HTTP, once its headers are read, takes the reply to
+    ''' the request line and ends. Received holds every line, HTTP headers included.
     ''' </summary>
     Public Class Peer
         Implements IDisposable
@@ -43,13 +44,16 @@ Public Module Peers
                                             Dim writer As New StreamWriter(client.GetStream) With {.AutoFlush = True, .NewLine = vbCrLf}
                                             Try
                                                 Dim line = reader.ReadLine()
+                                                Dim request = line
                                                 While line IsNot Nothing
                                                     SyncLock Received
                                                         Received.Add(line)
                                                     End SyncLock
-                                                    Dim reply = answer(line)
-                                                    If reply IsNot Nothing Then writer.Write(reply)
-                                                    If port = 80 Then Exit While
+                                                    If port <> 80 OrElse line = "" Then
+                                                        Dim reply = answer(If(port = 80, request, line))
+                                                        If reply IsNot Nothing Then writer.Write(reply)
+                                                        If port = 80 Then Exit While
+                                                    End If
                                                     line = reader.ReadLine()
                                                 End While
                                             Catch ex As IOException
