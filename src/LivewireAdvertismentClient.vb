@@ -8,7 +8,6 @@ Public Class LivewireAdvertismentClient
     Implements IDisposable
 
 
-    Private _MulticastUdp As UdpClient
     Private _multicastGroup As IPAddress
     Public Shared ReadOnly DefaultMulticastGroup As IPAddress = IPAddress.Parse("239.192.255.3")
     Public _LocalIP As IPAddress

@@ -173,9 +173,10 @@ Public Class AdvertisementTests
 
     <Fact>
     Public Sub AFullAdvertisementSpreadOverTwoDatagramsCountsEachSectionOnceUntilAllArrive()
-        Advertise(NodeIp, FullAd(Term(NodeIp, 1, 2, "Studio A"), Source(1, 6031, "Mic 1")))
+        Dim firstPart = FullAd(Term(NodeIp, 1, 2, "Studio A"), Source(1, 6031, "Mic 1"))
+        Advertise(NodeIp, firstPart)
         Assert.True(WaitFor(Function() Events.Length = 1))
-        Advertise(NodeIp, FullAd(Term(NodeIp, 1, 2, "Studio A"), Source(1, 6031, "Mic 1")))
+        Advertise(NodeIp, firstPart)
         Thread.Sleep(300)
         Assert.Empty(_client.Terminals.Values.Single.Sources)
         Advertise(NodeIp, FullAd(Term(NodeIp, 1, 2, "Studio A"), Source(2, 6032, "Mic 2")))
