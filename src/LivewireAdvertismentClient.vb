@@ -213,7 +213,8 @@ Public Class LivewireAdvertismentClient
 
             Try
                 ' ReceiveFrom blocks until a datagram arrives or Close closes the socket. A
-                ' SocketException is logged and the loop checks stop_receive again.
+                ' SocketException is logged and the loop checks stop_receive again, as it does when
+                ' Close came just before ReceiveFrom.
                 bytesRead = mcastSocket.ReceiveFrom(dataBuffer, EndPoint)
                 remoteEndPoint = CType(EndPoint, IPEndPoint)
                 Process_mcast_message(dataBuffer, bytesRead, remoteEndPoint.Address.ToString)
@@ -221,6 +222,7 @@ Public Class LivewireAdvertismentClient
 
             Catch e As SocketException
                 Console.WriteLine("Multicast ReceiveFrom() failed: " + e.Message)
+            Catch e As ObjectDisposedException
             End Try
 
 
