@@ -303,8 +303,8 @@ Public Class LivewireAdvertismentClient
         Dim terminal As LivewireTerminal = Nothing
         Dim sourcesChanged As Boolean = False
 
-        ' Exceptions inside this block are swallowed. A malformed message leaves the cache and
-        ' ProcessCount as they were.
+        ' Exceptions inside this block are swallowed. A malformed message empties the cache and
+        ' ProcessCount, and the sources it changed before the fault are announced.
         SyncLock _TerminalsSync
             Try
                 If _Terminals.TryGetValue(hardwareId, terminal) Then
@@ -402,6 +402,12 @@ Public Class LivewireAdvertismentClient
                     OnSourceListChanged()
                 End If
             Catch ex As Exception
+                terminal.CachedSourceMessages.Clear()
+                terminal.ProcessCount = 0
+                If sourcesChanged Then
+                    RaiseEvent TerminalChange(terminal)
+                    OnSourceListChanged()
+                End If
             End Try
         End SyncLock
 
