@@ -43,6 +43,7 @@ Public Class TcpAsyncvb
         Try
             If IPAddress.TryParse(ip, address) = False Then
                 RaiseEvent RaiseLogEntry($"{ip} - Failed to parse IP address: {ip}")
+                RaiseEvent FailedConnect(Me, New EventArgs)
                 Return False
             End If
             clientSocket.BeginConnect(address, 93, AddressOf OnConnect, _LWConnectMode)

@@ -128,6 +128,7 @@ Public Class TcpLW
             ' Only a literal address is accepted; host names fail here.
             If System.Net.IPAddress.TryParse(ip, address) = False Then
                 RaiseEvent RaiseLogEntry($"{ip} - Failed to parse IP address: {ip}")
+                RaiseEvent FailedConnect(Me, New EventArgs)
                 Return False
             End If
 

@@ -45,6 +45,17 @@ Public Class ConfigTests
         Assert.Equal("2 " & Ver, updates.Single)
     End Sub
 
+    <Fact>
+    Public Sub AnAddressThatDoesNotParseFailsTheConnection()
+        Dim failed As New List(Of Object)
+        Dim verClient As New TcpAsyncvb("Studio A", Nothing, "2")
+        Dim backup As New TcpLW("Studio A", _folder.FullName, "lwwd", "Studio A", "2")
+        AddHandler verClient.FailedConnect, Sub(s, e) failed.Add(s)
+        AddHandler backup.FailedConnect, Sub(s, e) failed.Add(s)
+        Assert.False(verClient.connect() Or backup.connect())
+        Assert.Equal(New Object() {verClient, backup}, failed)
+    End Sub
+
     <Theory>
     <InlineData("/cgi-bin/cgi_amcconf", "node-a")>
     <InlineData("/cgi-prg/tst_amc_config.cgi", "node-a")>
