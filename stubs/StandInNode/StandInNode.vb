@@ -47,9 +47,10 @@ Module StandInNode
     End Sub
 
     Private Sub Send(msg As CMsgPacket, destination As IPEndPoint)
-        tid += 1UI
-        Dim bytes = New RUDPPacket(3, 0, 2, 7, tid, 0, 0, 0, msg.ToBytes).ToBytes
+        ' The advertising loop and the request listener both send, so each TID is taken under the lock.
         SyncLock udp
+            tid += 1UI
+            Dim bytes = New RUDPPacket(3, 0, 2, 7, tid, 0, 0, 0, msg.ToBytes).ToBytes
             udp.Send(bytes, bytes.Length, destination)
         End SyncLock
     End Sub
