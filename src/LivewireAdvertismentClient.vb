@@ -99,7 +99,7 @@ Public Class LivewireAdvertismentClient
             ' The listener runs at lowest priority, so heavy UI or CPU load can delay multicast
             ' handling.
             threadRecieve.Priority = ThreadPriority.Lowest
-            threads.Add(threadRecieve) '//need to add the thread to the list for closure
+            threads.Add(threadRecieve) ' need to add the thread to the list for closure
             threadRecieve.Start()
         Catch e As Exception
             RaiseEvent RaiseLogEvent(_LocalIP.ToString & " ADVD Connect Error - " & e.ToString)
@@ -168,7 +168,6 @@ Public Class LivewireAdvertismentClient
                                             ProcessSACAdvertisment(cMsg)
 
                                     End Select
-                                Else
                                 End If
 
                             Case "READ"
@@ -204,7 +203,6 @@ Public Class LivewireAdvertismentClient
     End Sub
 
     Private Sub BeginListen()
-        Dim x As Integer = 10
         Dim remoteEndPoint As IPEndPoint = New IPEndPoint(_LocalIP, 0)
         Dim EndPoint As EndPoint = remoteEndPoint
         Dim bytesRead As Integer
@@ -255,7 +253,6 @@ Public Class LivewireAdvertismentClient
                                             ProcessSACAdvertisment(cMsg)
 
                                     End Select
-                                Else
                                 End If
 
                             Case "READ"
@@ -355,18 +352,17 @@ Public Class LivewireAdvertismentClient
 
 
                 'lets see who the current terminal has as sources, if we did not get one pop the list!
-                terminal.Sources.Keys.ToList.ForEach(Function(p)
+                terminal.Sources.Keys.ToList.ForEach(Sub(p)
                                                          If Not terminal.CachedSourceMessages.ContainsKey(p) Then
                                                              terminal.Sources.Remove(p)
                                                              sourcesChanged = True
                                                          End If
-                                                         Return Nothing
-                                                     End Function)
+                                                     End Sub)
 
 
                 'add new sources, and update existing sources. 
-                For Each sourceCMsg2 As KeyValuePair(Of IPAddress, CMsgPacket) In terminal.CachedSourceMessages
-                    Dim msg = sourceCMsg2.Value
+                For Each cachedSource As KeyValuePair(Of IPAddress, CMsgPacket) In terminal.CachedSourceMessages
+                    Dim msg = cachedSource.Value
 
                     Dim sourceName = Common.GetString(DirectCast(msg.Values("bvPSNM"), Byte()))
                     Dim shareable = Convert.ToByte(msg.Values("bFAST"))
@@ -542,7 +538,7 @@ Public Class LivewireAdvertismentClient
             SyncLock _TerminalsSync
                 ' The list is copied first so that RemoveTerminal can change _Terminals during the
                 ' loop.
-                _Terminals.Values.ToList.ForEach(Function(p)
+                _Terminals.Values.ToList.ForEach(Sub(p)
                                                      ' RemoveTerminal is called with _TerminalsSync held,
                                                      ' so its event handlers run under the lock. Handlers
                                                      ' that wait on another thread which needs the lock
@@ -550,8 +546,7 @@ Public Class LivewireAdvertismentClient
                                                      If p.Lapsed Then
                                                          RemoveTerminal(p)
                                                      End If
-                                                     Return Nothing
-                                                 End Function)
+                                                 End Sub)
 
 
             End SyncLock
