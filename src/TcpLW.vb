@@ -251,9 +251,9 @@ Public Class TcpLW
                     node.AppendChild(xml.CreateTextNode(SResult(i)))
                     xml.SelectSingleNode("configuration").SelectSingleNode("VDM").AppendChild(node)
 
-                    Dim node2 As XmlNode = xml.CreateElement("DNS")
-                    node2.AppendChild(xml.CreateTextNode(dns))
-                    xml.SelectSingleNode("configuration").SelectSingleNode("VDM").AppendChild(node2)
+                    Dim dnsNode As XmlNode = xml.CreateElement("DNS")
+                    dnsNode.AppendChild(xml.CreateTextNode(dns))
+                    xml.SelectSingleNode("configuration").SelectSingleNode("VDM").AppendChild(dnsNode)
 
                 ElseIf Left(SResult(i), 3) = "SET" Then
                     Dim node As XmlNode = xml.CreateElement("lwrpCommand")

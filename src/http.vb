@@ -35,59 +35,59 @@ Public Class http
         devn = get_lwrpquotes(ver, "DEVN").Replace("""", "")
 
         Dim qxml As String = Nothing
-        RaiseEvent RaiseLogEntry(($"{ip} - Starting initialization for {devn} (HWID: {hwid})"))
+        RaiseEvent RaiseLogEntry($"{ip} - Starting initialization for {devn} (HWID: {hwid})")
 
         ' === Try 'node' endpoint ===
-        RaiseEvent RaiseLogEntry(($"{ip} - Sending request to 'node' endpoint"))
+        RaiseEvent RaiseLogEntry($"{ip} - Sending request to 'node' endpoint")
         qxml = runrequest(node)
 
         ' A failed request returns the text False, which is not XML: such a node is tried at
         ' 'engine', then 'vx', then over TcpLW.
         If devn <> "lwwd" AndAlso (qxml = "False" OrElse IsValidXml(qxml)) Then
-            RaiseEvent RaiseLogEntry(($"{ip} - Device is not lwwd and returned valid XML"))
+            RaiseEvent RaiseLogEntry($"{ip} - Device is not lwwd and returned valid XML")
             If qxml = "False" Then
                 ' === Try 'engine' endpoint ===
-                RaiseEvent RaiseLogEntry(($"{ip} - 'node' request failed (returned 'False'). Trying 'engine' endpoint"))
+                RaiseEvent RaiseLogEntry($"{ip} - 'node' request failed (returned 'False'). Trying 'engine' endpoint")
                 qxml = runrequest(engine)
                 If qxml <> "False" Then
-                    RaiseEvent RaiseLogEntry(($"{ip} - 'engine' request successful"))
+                    RaiseEvent RaiseLogEntry($"{ip} - 'engine' request successful")
                     If qxml IsNot Nothing Then
-                        RaiseEvent RaiseLogEntry(($"{ip} - Writing XML config from 'engine' request"))
+                        RaiseEvent RaiseLogEntry($"{ip} - Writing XML config from 'engine' request")
                         writeXML(directory, devn, qxml, ip, ver)
                     End If
                 Else
                     ' === Try 'vx' endpoint ===
-                    RaiseEvent RaiseLogEntry(($"{ip} - 'engine' request failed. Trying 'vx' endpoint"))
+                    RaiseEvent RaiseLogEntry($"{ip} - 'engine' request failed. Trying 'vx' endpoint")
                     qxml = runrequest(vx)
                     If qxml <> "False" Then
-                        RaiseEvent RaiseLogEntry(($"{ip} - 'vx' request successful"))
+                        RaiseEvent RaiseLogEntry($"{ip} - 'vx' request successful")
                         If qxml IsNot Nothing Then
-                            RaiseEvent RaiseLogEntry(($"{ip} - Writing XML config from 'vx' request"))
+                            RaiseEvent RaiseLogEntry($"{ip} - Writing XML config from 'vx' request")
                             writeXML(directory, devn, qxml, ip, ver)
                         End If
                     Else
                         ' === Fallback to TcpLW (device doesn't respond to any HTTP endpoints) ===
-                        RaiseEvent RaiseLogEntry(($"{ip} - All HTTP requests failed (node/engine/vx). Falling back to TcpLW"))
-                        Dim http_client As New TcpLW(ip, directory, devn, dns, hwid)
-                        AddHandler http_client.RaiseLogEntry, AddressOf RaiseEntry
+                        RaiseEvent RaiseLogEntry($"{ip} - All HTTP requests failed (node/engine/vx). Falling back to TcpLW")
+                        Dim lwrp_client As New TcpLW(ip, directory, devn, dns, hwid)
+                        AddHandler lwrp_client.RaiseLogEntry, AddressOf RaiseEntry
                     End If
                 End If
             Else
                 ' === 'node' request returned valid XML
-                RaiseEvent RaiseLogEntry(($"{ip} - 'node' request successful. Writing config."))
+                RaiseEvent RaiseLogEntry($"{ip} - 'node' request successful. Writing config.")
                 writeXML(directory, devn, qxml, ip, ver)
             End If
         Else
             ' === Fallback to TcpLW if device is invalid type or didn't respond to node (lwwd goes here)
             If devn = "lwwd" Then
-                RaiseEvent RaiseLogEntry(($"{ip} - Device is a Windows driver (lwwd), using TcpLW fallback"))
+                RaiseEvent RaiseLogEntry($"{ip} - Device is a Windows driver (lwwd), using TcpLW fallback")
             ElseIf IsValidXml(qxml) = False Then
-                RaiseEvent RaiseLogEntry(($"{ip} - Invalid XML received. Using TcpLW fallback"))
+                RaiseEvent RaiseLogEntry($"{ip} - Invalid XML received. Using TcpLW fallback")
             End If
-            Dim http_client As New TcpLW(ip, directory, devn, dns, hwid)
-            AddHandler http_client.RaiseLogEntry, AddressOf RaiseEntry
+            Dim lwrp_client As New TcpLW(ip, directory, devn, dns, hwid)
+            AddHandler lwrp_client.RaiseLogEntry, AddressOf RaiseEntry
         End If
-        RaiseEvent RaiseLogEntry(($"{ip} - Initialization complete"))
+        RaiseEvent RaiseLogEntry($"{ip} - Initialization complete")
     End Sub
     '=======================================================================================
 
@@ -149,33 +149,33 @@ Public Class http
             Dim xmldoc As New XmlDocument
             xmldoc.LoadXml(sResult)
             'add vdm entry
-            Dim xmlNode As XmlNode = xmldoc.CreateElement("VDM")
+            Dim vdmNode As XmlNode = xmldoc.CreateElement("VDM")
             Dim xmlattrib As XmlAttribute = xmldoc.CreateAttribute("description")
-            xmlattrib.Value = ("Virtual Device Manager")
-            xmlNode.Attributes.Append(xmlattrib)
+            xmlattrib.Value = "Virtual Device Manager"
+            vdmNode.Attributes.Append(xmlattrib)
 
             ' The reply's root must be named configuration. Otherwise SelectSingleNode returns
             ' Nothing and the catch below logs the failure without writing a file.
-            xmldoc.SelectSingleNode("configuration").AppendChild(xmlNode)
+            xmldoc.SelectSingleNode("configuration").AppendChild(vdmNode)
             'add ver
-            Dim xmlNode2 As XmlNode = xmldoc.CreateElement("VER")
-            xmlNode2.AppendChild(xmldoc.CreateTextNode(ver))
+            Dim verNode As XmlNode = xmldoc.CreateElement("VER")
+            verNode.AppendChild(xmldoc.CreateTextNode(ver))
             ' If the reply already holds a VDM element, VER and DNS go into the first one.
-            xmldoc.SelectSingleNode("configuration").SelectSingleNode("VDM").AppendChild(xmlNode2)
+            xmldoc.SelectSingleNode("configuration").SelectSingleNode("VDM").AppendChild(verNode)
             'add dns
-            Dim xmlNode4 As XmlNode = xmldoc.CreateElement("DNS")
+            Dim dnsNode As XmlNode = xmldoc.CreateElement("DNS")
             ' DNS comes from the constructor argument, not from the reply.
-            xmlNode4.AppendChild(xmldoc.CreateTextNode(dns))
-            xmldoc.SelectSingleNode("configuration").SelectSingleNode("VDM").AppendChild(xmlNode4)
+            dnsNode.AppendChild(xmldoc.CreateTextNode(dns))
+            xmldoc.SelectSingleNode("configuration").SelectSingleNode("VDM").AppendChild(dnsNode)
 
             'writes out the xml
             Dim xmlWriterSettings As New XmlWriterSettings()
             xmlWriterSettings.Indent = True
-            Dim dd As DateTime = DateTime.Now
+            Dim fileDate As DateTime = DateTime.Now
             ' Minute resolution: a second write for the same devn and ip within one minute
             ' replaces the earlier file.
             Dim format As String = "yyyy-M-dd_HH-mm"
-            Dim fileName As String = dd.ToString(format) & " [" & devn & "] " & ip & ".xml"
+            Dim fileName As String = fileDate.ToString(format) & " [" & devn & "] " & ip & ".xml"
             ' Both paths are resolved in full, so a devn or ip holding path segments cannot place
             ' the file outside Directory. Such a name throws and is logged by the catch.
             Dim baseDir As String = Path.GetFullPath(Directory & "\")
@@ -183,12 +183,12 @@ Public Class http
             If Not filePath.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase) Then
                 Throw New IOException("Output path is outside the target directory: " & fileName)
             End If
-            Using out As XmlWriter = XmlTextWriter.Create(filePath, xmlWriterSettings)
+            Using out As XmlWriter = XmlWriter.Create(filePath, xmlWriterSettings)
                 xmldoc.Save(out)
             End Using
-            ' The name is rebuilt from the same dd, so listeners get the written file name without
+            ' The name is rebuilt from the same fileDate, so listeners get the written file name without
             ' the directory.
-            RaiseEvent FileUpdate(dd.ToString(format) + " [" & devn & "] " & ip & ".xml", hwid)
+            RaiseEvent FileUpdate(fileDate.ToString(format) + " [" & devn & "] " & ip & ".xml", hwid)
         Catch ex As Exception
             RaiseEvent RaiseLogEntry(Me.ip & " - Failed to Write XML " & ex.ToString)
         End Try
