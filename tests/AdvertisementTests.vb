@@ -1,11 +1,11 @@
 ''' <summary>
 ''' LivewireAdvertismentClient as the program makes it on SCAN, fed advertisements laid out byte by
-''' byte as facts.md describes them and sent as a node sends them.
+''' byte and sent as a node sends them.
 ''' </summary>
 Public Class AdvertisementTests
     Implements IDisposable
     Private ReadOnly _threads As New List(Of Thread)
-    Private ReadOnly _client As New LivewireAdvertismentClient(IPAddress.Parse("239.192.255.3"), IPAddress.Parse(ProbeIp), _threads)
+    Private ReadOnly _client As New LivewireAdvertismentClient(LivewireAdvertismentClient.DefaultMulticastGroup, IPAddress.Parse(ProbeIp), _threads)
     Private ReadOnly _events As New List(Of String)
 
     Public Sub New()
@@ -145,8 +145,6 @@ Public Class AdvertisementTests
         Assert.True(WaitFor(Function() removed Is node, 30))
         Assert.Empty(_client.Terminals)
     End Sub
-
-    ' The rules the jobs rest on.
 
     <Fact>
     Public Sub EachValueTypeAndNestedSectionIsReadByTypeLetterAndName()

@@ -1,7 +1,7 @@
 Imports System.Xml
 
 ''' <summary>
-''' The main window's jobs, through Form1 as the program opens it.
+''' The main window, through Form1 as the program opens it.
 ''' </summary>
 Public Class FormTests
     Implements IDisposable

@@ -102,7 +102,7 @@ Public Module Peers
                                 End Function)
     End Function
 
-    ' The wire format of facts.md, byte by byte. Numbers are big-endian.
+    ' The advertisement wire format, byte by byte. Numbers are big-endian.
     Public Function Be(value As Long, size As Integer) As Byte()
         Return Enumerable.Range(0, size).Select(Function(i) CByte((value >> (8 * (size - 1 - i))) And 255)).ToArray
     End Function
@@ -173,7 +173,7 @@ Public Module Peers
     Public Sub Advertise(ip As String, datagram As Byte())
         Using udp As New UdpClient(New IPEndPoint(IPAddress.Parse(ip), 0))
             udp.Client.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastInterface, Address(ip))
-            udp.Send(datagram, datagram.Length, New IPEndPoint(IPAddress.Parse("239.192.255.3"), 4001))
+            udp.Send(datagram, datagram.Length, New IPEndPoint(LivewireAdvertismentClient.DefaultMulticastGroup, 4001))
         End Using
     End Sub
 End Module

@@ -9,7 +9,7 @@
 ''' http is cgi_amcconf, tst_amc_config.cgi, AMCConfig or none; src and dst repeat (channel:name).
 ''' </summary>
 Module StandInNode
-    Private ReadOnly Group As New IPEndPoint(IPAddress.Parse("239.192.255.3"), 4001)
+    Private ReadOnly Group As New IPEndPoint(LivewireAdvertismentClient.DefaultMulticastGroup, 4001)
     Private ReadOnly Paths As New Dictionary(Of String, String) From {
         {"cgi_amcconf", "/cgi-bin/cgi_amcconf"}, {"tst_amc_config.cgi", "/cgi-prg/tst_amc_config.cgi"}, {"AMCConfig", "/AMCConfig"}}
     Private ip As IPAddress
