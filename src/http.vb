@@ -186,8 +186,8 @@ Public Class http
             Using out As XmlWriter = XmlWriter.Create(filePath, xmlWriterSettings)
                 xmldoc.Save(out)
             End Using
-            ' The name is rebuilt from the same fileDate, so listeners get the written file name without
-            ' the directory.
+            ' The name is rebuilt from the same fileDate, so listeners get the written file name
+            ' without the directory.
             RaiseEvent FileUpdate(fileDate.ToString(format) + " [" & devn & "] " & ip & ".xml", hwid)
         Catch ex As Exception
             RaiseEvent RaiseLogEntry(Me.ip & " - Failed to Write XML " & ex.ToString)
